@@ -76,8 +76,9 @@ Public Class Sesion
         cn.Dispose()
     End Sub
 
-    ' A pooled connection handed out again starts without the cursors it left.
+    ' A pooled connection handed out again starts without the transaction and cursors it left.
     Public Sub Reiniciar()
+        If SQLitePCL.raw.sqlite3_get_autocommit(cn.Handle) = 0 Then Sql("ROLLBACK")
         cursores.Clear()
     End Sub
 
