@@ -7,9 +7,11 @@ Imports System.Net.Sockets
 Imports System.Text
 
 Module Programa
-    Public Archivo As String = Path.Combine(Path.GetTempPath(), "servidorsql-" & Environment.ProcessId & ".db")
+    Public Archivo As String
 
     Function Main(args As String()) As Integer
+        Archivo = Path.Combine(Path.GetTempPath(), "servidorsql-" & args(0) & ".db")
+        Borrar()
         AddHandler AppDomain.CurrentDomain.ProcessExit, Sub() Borrar()
         Using inicio As New Sesion()
             For Each script In args.Skip(1)

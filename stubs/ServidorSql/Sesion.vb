@@ -126,7 +126,6 @@ Public Class Sesion
             Case TypeOf sentencia Is DeclareVariableStatement
                 For Each d In DirectCast(sentencia, DeclareVariableStatement).Declarations
                     variables.TryAdd(d.VariableName.Value, New Variable With {.Tipo = d.DataType})
-                    If d.Value IsNot Nothing Then Asignar(d.VariableName.Value, Evalua(Texto(d.Value, Comando())))
                 Next
             Case TypeOf sentencia Is DeclareCursorStatement
                 Dim d = DirectCast(sentencia, DeclareCursorStatement)
@@ -218,8 +217,7 @@ Public Class Sesion
         cmd.ExecuteNonQuery()
     End Sub
 
-    Private Function Evalua(expresion As String, Optional cmd As SqliteCommand = Nothing) As Object
-        If cmd Is Nothing Then cmd = Comando()
+    Private Function Evalua(expresion As String, cmd As SqliteCommand) As Object
         cmd.CommandText = "SELECT " & expresion
         Dim v = cmd.ExecuteScalar()
         Return If(Nulo(v), Nothing, v)
