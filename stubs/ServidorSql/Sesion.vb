@@ -67,8 +67,8 @@ Public Class Sesion
     Public Sub New()
         cn.Open()
         Sql("PRAGMA journal_mode=WAL")
-        cn.CreateFunction(Of Object)("getdate", Function() Now.ToString(Formatos(0), CultureInfo.InvariantCulture))
-        cn.CreateFunction(Of Object, Object)("fecha", Function(x) If(Nulo(x), Nothing, LeerFecha(x).ToString(Formatos(0), CultureInfo.InvariantCulture)))
+        cn.CreateFunction(Of Object)("getdate", Function() Iso(Now))
+        cn.CreateFunction(Of Object, Object)("fecha", Function(x) If(Nulo(x), Nothing, Iso(LeerFecha(x))))
         cn.CreateFunction(Of Object, Object, Object, Object)("convierte", AddressOf Convierte)
     End Sub
 
@@ -242,7 +242,7 @@ Public Class Sesion
         Dim tipo = TryCast(v.Tipo, SqlDataTypeReference)
         If valor IsNot Nothing AndAlso tipo IsNot Nothing Then
             If EsFecha(tipo) Then
-                valor = LeerFecha(valor).ToString(Formatos(0), CultureInfo.InvariantCulture)
+                valor = Iso(LeerFecha(valor))
             ElseIf tipo.SqlDataTypeOption.ToString().EndsWith("Char") AndAlso tipo.Parameters.Count > 0 Then
                 Dim texto = Convert.ToString(valor, CultureInfo.InvariantCulture)
                 valor = texto.Substring(0, Math.Min(texto.Length, CInt(tipo.Parameters(0).Value)))
@@ -318,6 +318,10 @@ Public Class Sesion
         Dim d As Date
         If Date.TryParseExact(Convert.ToString(x, CultureInfo.InvariantCulture).Trim(), Formatos, CultureInfo.InvariantCulture, DateTimeStyles.None, d) Then Return d
         Throw New ErrorSql(241, "Conversion failed when converting date and/or time from character string.")
+    End Function
+
+    Private Shared Function Iso(d As Date) As String
+        Return d.ToString(Formatos(0), CultureInfo.InvariantCulture)
     End Function
 
     ' CONVERT(CHAR(n), x, style): a date with style 103 becomes dd/mm/yyyy; the text is cut or padded to n.
