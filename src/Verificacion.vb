@@ -104,7 +104,7 @@ Public Class Verificacion
             tempcmd.CommandTimeout = 300000
             tempcmd.Connection = tempcnn
             tempcmd.CommandText = sql
-            dr = tempcmd.ExecuteReader
+            dr = tempcmd.ExecuteReader(CommandBehavior.CloseConnection)
         Catch ex As Exception
             Throw New Exception(ex.ToString)
         End Try

@@ -63,6 +63,13 @@ Public Class VerificacionPruebas
         Return String.Join(" ", columnas.Select(Function(c) c & "=" & dr(c).ToString()))
     End Function
 
+    ' Connections to the stand-in that are still open once the idle pooled ones are closed.
+    Private Shared Function ConexionesAbiertas() As Integer
+        SqlConnection.ClearAllPools()
+        Dim puerto = CInt(New SqlConnectionStringBuilder(Configuration.ConfigurationManager.ConnectionStrings("Conexion").ConnectionString).DataSource.Split(","c)(1))
+        Return Net.NetworkInformation.IPGlobalProperties.GetIPGlobalProperties().GetActiveTcpConnections().Count(Function(c) c.RemoteEndPoint.Port = puerto AndAlso c.State = Net.NetworkInformation.TcpState.Established)
+    End Function
+
     Private Shared Function Cantidades() As String
         Return Consulta("SELECT CODSUCURSAL, CODPRODUCTO, CANTIDAD FROM PRODUCTOSUCURSAL ORDER BY CODSUCURSAL, CODPRODUCTO")
     End Function
@@ -75,6 +82,7 @@ Public Class VerificacionPruebas
         Assert.Equal("[NUMSUCURSAL=001 DESPRODUCTO=Arroz CANTIDAD=0 TOTALSALDO=5043;NUMSUCURSAL=001 DESPRODUCTO=Azucar CANTIDAD=60 TOTALSALDO=50;]" &
                      "[NUMSUCURSAL=002 DESPRODUCTO=Arroz CANTIDAD=5 TOTALSALDO=136;]",
                      Filas(dr, "NUMSUCURSAL", "DESPRODUCTO", "CANTIDAD", "TOTALSALDO"))
+        Assert.Equal(0, ConexionesAbiertas())
     End Sub
 
     <Fact>
@@ -83,6 +91,7 @@ Public Class VerificacionPruebas
         dr.Read()
         Assert.Equal("cantidadcom=1 cantidadven=2 cantidadmas=4 cantidadmenos=8 cantidaddev=16 cantidaddevcompra=32 CANTIDADTRANORIGEN=64 CANTIDADTRANDESTINO=128 CANTIDADORDENPROD=256 DETALLE=512 ADICONAL=1024",
                      Fila(dr, {"cantidadcom", "cantidadven", "cantidadmas", "cantidadmenos", "cantidaddev", "cantidaddevcompra", "CANTIDADTRANORIGEN", "CANTIDADTRANDESTINO", "CANTIDADORDENPROD", "DETALLE", "ADICONAL"}))
+        dr.Close()
     End Sub
 
     <Fact>
@@ -95,6 +104,7 @@ Public Class VerificacionPruebas
     Public Sub LeerMovimientosConCondicionInvalidaLanzaElMensajeDelServidor()
         Dim ex = Assert.Throws(Of Exception)(Function() New Verificacion().LeerMovimientos("WHERE NOEXISTE = 1", 1))
         Assert.Contains("NOEXISTE", ex.Message)
+        Assert.Equal(0, ConexionesAbiertas())
     End Sub
 
     <Fact>
