@@ -9,11 +9,11 @@ Imports Xunit
 Public Class Servidor
     Implements IDisposable
     Public ReadOnly Raiz As String = Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "../../../.."))
+    Public Shared ReadOnly Puerto As String = New SqlConnectionStringBuilder(Configuration.ConfigurationManager.ConnectionStrings("Conexion").ConnectionString).DataSource.Split(","c)(1)
     Private ReadOnly proceso As Process
 
     Public Sub New()
-        Dim puerto = New SqlConnectionStringBuilder(Configuration.ConfigurationManager.ConnectionStrings("Conexion").ConnectionString).DataSource.Split(","c)(1)
-        Dim inicio As New ProcessStartInfo("dotnet", "stubs/ServidorSql/bin/Debug/net10.0/ServidorSql.dll " & puerto & " src/schema.sql")
+        Dim inicio As New ProcessStartInfo("dotnet", "stubs/ServidorSql/bin/Debug/net10.0/ServidorSql.dll " & Puerto & " src/schema.sql")
         inicio.WorkingDirectory = Raiz
         inicio.UseShellExecute = False
         inicio.RedirectStandardOutput = True
@@ -66,8 +66,7 @@ Public Class VerificacionPruebas
     ' Connections to the stand-in that are still open once the idle pooled ones are closed.
     Private Shared Function ConexionesAbiertas() As Integer
         SqlConnection.ClearAllPools()
-        Dim puerto = CInt(New SqlConnectionStringBuilder(Configuration.ConfigurationManager.ConnectionStrings("Conexion").ConnectionString).DataSource.Split(","c)(1))
-        Return Net.NetworkInformation.IPGlobalProperties.GetIPGlobalProperties().GetActiveTcpConnections().Count(Function(c) c.RemoteEndPoint.Port = puerto AndAlso c.State = Net.NetworkInformation.TcpState.Established)
+        Return Net.NetworkInformation.IPGlobalProperties.GetIPGlobalProperties().GetActiveTcpConnections().Count(Function(c) c.RemoteEndPoint.Port = CInt(Servidor.Puerto) AndAlso c.State = Net.NetworkInformation.TcpState.Established)
     End Function
 
     Private Shared Function Cantidades() As String
