@@ -25,10 +25,8 @@ Public Class Verificacion
     End Sub
     Public Function LeerMovimientos(ByVal condicion As String, ByVal CodEmpresa As Long) As SqlDataReader
         Dim tempcmd As New SqlCommand
-        Dim fecha As Date
         Dim tempcnn As New SqlConnection
         ser.Abrir(tempcnn)
-        fecha = Now
         Try
             sql = ""
             sql = "DECLARE " & _
